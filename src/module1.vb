@@ -63,6 +63,7 @@ Module Module1
     Function Main(ByVal args As String()) As Integer
         Dim encodingFromInput As Encoding
         Dim objOptions As New Options
+        Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
 
         objOptions.ProcessArgs(args)
         If args.Length = 0 Then
