@@ -30,11 +30,11 @@ Namespace SAPStudio.LibSSA
                     Case "Format"
                         format = value.Split(","c).Select(Function(f) f.Trim().ToLowerInvariant()).ToArray()
                     Case "Style"
-                        _lines.Add(New StyleScriptLine("Style", value.Split(","c), Array.IndexOf(format, "fontname")))
+                        _lines.Add(New StyleScriptLine With {.Key = "Style", .Fields = value.Split(","c), .Index = Array.IndexOf(format, "fontname")})
                         Continue For
                     Case "Dialogue"
                         ' The last field, Text, keeps its commas.
-                        _lines.Add(New DialogueScriptLine("Dialogue", value.Split(","c, format.Length), format.Length - 1))
+                        _lines.Add(New DialogueScriptLine With {.Key = "Dialogue", .Fields = value.Split(","c, format.Length), .Index = format.Length - 1})
                         Continue For
                 End Select
                 _lines.Add(line)
@@ -58,36 +58,26 @@ Namespace SAPStudio.LibSSA
     ''' A "Key:" line whose fields are rebuilt as read, but for the one field it exposes.
     ''' </summary>
     Public MustInherit Class ScriptLine
-        Private ReadOnly _key As String
-        Private ReadOnly _fields() As String
-        Private ReadOnly _index As Integer
-
-        Protected Sub New(ByVal key As String, ByVal fields() As String, ByVal index As Integer)
-            _key = key
-            _fields = fields
-            _index = index
-        End Sub
+        Friend Key As String
+        Friend Fields() As String
+        Friend Index As Integer
 
         Protected Property Field() As String
             Get
-                Return _fields(_index)
+                Return Fields(Index)
             End Get
             Set(ByVal value As String)
-                _fields(_index) = value
+                Fields(Index) = value
             End Set
         End Property
 
         Public Overrides Function ToString() As String
-            Return _key & ":" & String.Join(",", _fields)
+            Return Key & ":" & String.Join(",", Fields)
         End Function
     End Class
 
     Public Class StyleScriptLine
         Inherits ScriptLine
-
-        Friend Sub New(ByVal key As String, ByVal fields() As String, ByVal index As Integer)
-            MyBase.New(key, fields, index)
-        End Sub
 
         Public Property FontName() As String
             Get
@@ -101,10 +91,6 @@ Namespace SAPStudio.LibSSA
 
     Public Class DialogueScriptLine
         Inherits ScriptLine
-
-        Friend Sub New(ByVal key As String, ByVal fields() As String, ByVal index As Integer)
-            MyBase.New(key, fields, index)
-        End Sub
 
         Public Property Text() As String
             Get
