@@ -46,19 +46,20 @@ Public Class ProgramTests
     End Function
 
     Private ReadOnly _arial As String = Ass({"Arial", "ARIAL", "Times New Roman"}, {"{\fnArial}Hi, there", "{\b1\fnArial\i1}x", "{\fnArial Black}y", "{\fnTimes New Roman}z"})
+    ''' <summary>_arial after Arial->Verdana and Times New Roman->Georgia.</summary>
+    Private ReadOnly _replaced As String = Ass({"Verdana", "Verdana", "Georgia"}, {"{\fnVerdana}Hi, there", "{\b1\fnVerdana\i1}x", "{\fnArial Black}y", "{\fnGeorgia}z"})
 
     <Fact>
     Public Sub ReplacesFontsInStylesAndFnTagsOfEachFile()
         File.WriteAllText(PathOf("a.ass"), _arial)
         File.WriteAllText(PathOf("b.ass"), _arial)
         Dim r = Run("", "-f", "a.ass::a2.ass", "--file", "missing.ass::m2.ass", "/f", "b.ass::b2.ass", "-r", "Arial->Verdana", "--replace", "times new roman->Georgia")
-        Dim expected As String = Ass({"Verdana", "Verdana", "Georgia"}, {"{\fnVerdana}Hi, there", "{\b1\fnVerdana\i1}x", "{\fnArial Black}y", "{\fnGeorgia}z"})
         Assert.Equal(0, r.Code)
         Assert.Contains("Warning: File ""missing.ass"" doesn't exist, skipping...", r.Output)
         Assert.Contains("Processing ""b.ass""...Done", r.Output)
         Assert.Contains("All Done", r.Output)
-        Assert.Equal(expected, File.ReadAllText(PathOf("a2.ass")))
-        Assert.Equal(expected, File.ReadAllText(PathOf("b2.ass")))
+        Assert.Equal(_replaced, File.ReadAllText(PathOf("a2.ass")))
+        Assert.Equal(_replaced, File.ReadAllText(PathOf("b2.ass")))
         Assert.False(File.Exists(PathOf("m2.ass")))
     End Sub
 
@@ -68,8 +69,7 @@ Public Class ProgramTests
         Dim r = Run("###RDMN" & vbLf & "Arial->Verdana" & vbLf & "broken" & vbLf & vbLf & "Times New Roman->Georgia" & vbLf, "-f", "a.ass::a2.ass")
         Assert.Equal(0, r.Code)
         Assert.Contains("Error: Wrong parameter format: broken", r.Output)
-        Assert.Equal(Ass({"Verdana", "Verdana", "Georgia"}, {"{\fnVerdana}Hi, there", "{\b1\fnVerdana\i1}x", "{\fnArial Black}y", "{\fnGeorgia}z"}),
-                     File.ReadAllText(PathOf("a2.ass")))
+        Assert.Equal(_replaced, File.ReadAllText(PathOf("a2.ass")))
     End Sub
 
     <Fact>
