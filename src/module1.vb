@@ -11,7 +11,7 @@ Module Module1
         ''' Prefixes each listed regex metacharacter with a backslash so those characters in the old
         ''' font name match literally in the finder pattern.
         ''' </summary>
-        Private Shared _specialCharReplacer As New Regex("([\$\^\{\[\(\|\)\*\+\?\]])", RegexOptions.Singleline)
+        Private Shared _specialCharReplacer As New Regex("([\.\\\$\^\{\[\(\|\)\*\+\?\]])", RegexOptions.Singleline)
         Private _oldFontName As String
         Private _finder As Regex
         Private _replacement As String

@@ -61,6 +61,9 @@ Public Class ProgramTests
         Assert.Equal(_replaced, File.ReadAllText(PathOf("a2.ass")))
         Assert.Equal(_replaced, File.ReadAllText(PathOf("b2.ass")))
         Assert.False(File.Exists(PathOf("m2.ass")))
+        File.WriteAllText(PathOf("c.ass"), Ass({"A.B"}, {"{\fnAxB}x{\fnA.B}y"}))
+        Assert.Equal(0, Run("", "-f", "c.ass::c2.ass", "-r", "A.B->E").Code)
+        Assert.Equal(Ass({"E"}, {"{\fnAxB}x{\fnE}y"}), File.ReadAllText(PathOf("c2.ass")))
     End Sub
 
     <Fact>
