@@ -36,11 +36,11 @@ Public Class Options
     <Mono.GetOptions.Option("Specify old and new SSA/ASS {file}, separated with ""::""", ShortForm:="f"c, LongForm:="file", MaxOccurs:=0)> _
     Public Function AddFile(ByVal str As String) As Mono.GetOptions.WhatToDoNext
         Try
-            ' Fewer than two parts makes c(1) throw, reported as a format error; parts after the
-            ' second are ignored. A missing input file is only a warning.
-            Dim c() As String = str.Split(New String() {"::"}, StringSplitOptions.None)
-            Dim sOldName As String = c(0)
-            Dim sNewName As String = c(1)
+            ' Fewer than two parts makes parts(1) throw, reported as a format error; parts after
+            ' the second are ignored. A missing input file is only a warning.
+            Dim parts() As String = str.Split(New String() {"::"}, StringSplitOptions.None)
+            Dim sOldName As String = parts(0)
+            Dim sNewName As String = parts(1)
             If Not File.Exists(sOldName) Then
                 Console.WriteLine("Warning: File ""{0}"" doesn't exist, skipping...", sOldName)
                 Return Mono.GetOptions.WhatToDoNext.GoAhead
@@ -56,18 +56,18 @@ Public Class Options
     <Mono.GetOptions.Option("Specify old and new {font name}(case insensitive), separated with ""->"". If omitted, it will be read from standard input", ShortForm:="r"c, LongForm:="replace", MaxOccurs:=0)> _
     Public Function AddFontNamePair(ByVal str As String) As Mono.GetOptions.WhatToDoNext
         Try
-            Dim c() As String
+            Dim parts() As String
             Try
                 ' The argument is first tried as Base64 of UTF-8 text and used as is only when
                 ' decoding fails, so plain text that is valid Base64 gets decoded too.
-                c = Encoding.UTF8.GetString(Convert.FromBase64String(str)) _
+                parts = Encoding.UTF8.GetString(Convert.FromBase64String(str)) _
                     .Split(New String() {"->"}, StringSplitOptions.RemoveEmptyEntries)
             Catch ex As Exception
-                c = str.Split(New String() {"->"}, StringSplitOptions.RemoveEmptyEntries)
+                parts = str.Split(New String() {"->"}, StringSplitOptions.RemoveEmptyEntries)
             End Try
             ' Empty parts are removed, so "Arial->" fails here; " Arial -> Arial Black " yields
             ' ("Arial", "Arial Black").
-            _fontNames.Add(c(0).Trim(), c(1).Trim())
+            _fontNames.Add(parts(0).Trim(), parts(1).Trim())
         Catch ex As Exception
             Console.WriteLine("Error: Wrong parameter format: {0}", str)
             Return Mono.GetOptions.WhatToDoNext.AbandonProgram
