@@ -117,8 +117,8 @@ Public Class Options
     <Mono.GetOptions.Option("Specify output {encoding}. If omitted, the program will use encoding of original file to save new files", AlternateForm:="oe", LongForm:="outputencoding", MaxOccurs:=1)> _
     Public Function SetOutputEncoding(ByVal name As String) As Mono.GetOptions.WhatToDoNext
         Try
-            _outputEncoding = System.Text.Encoding.GetEncoding(name)
-        Catch ex As System.Exception
+            _outputEncoding = Encoding.GetEncoding(name)
+        Catch ex As Exception
             Console.WriteLine("Error: Invalid encoding name ""{0}""", name)
             Return Mono.GetOptions.WhatToDoNext.AbandonProgram
         End Try
