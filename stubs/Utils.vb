@@ -12,7 +12,7 @@ Namespace SAPStudio.Utils
         Public Shared Function DetectEncoding(ByVal data As Byte()) As Encoding
             Dim detected As DetectionDetail = CharsetDetector.DetectFromBytes(data).Detected
             If detected Is Nothing OrElse detected.Encoding Is Nothing OrElse detected.EncodingName = "ascii" _
-                OrElse (detected.Encoding.CodePage = 65001 AndAlso Not detected.HasBOM) Then Return New UTF8Encoding(False)
+                OrElse (detected.Encoding.CodePage = Encoding.UTF8.CodePage AndAlso Not detected.HasBOM) Then Return New UTF8Encoding(False)
             Return detected.Encoding
         End Function
     End Class
